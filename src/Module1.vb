@@ -220,6 +220,7 @@ Module Module1
                 End Try
 
             Else
+                Directory.CreateDirectory(My.Computer.FileSystem.CombinePath(My.Computer.FileSystem.SpecialDirectories.Temp, "nextbasic32655842542"))
                 IO.File.WriteAllText(My.Computer.FileSystem.CombinePath(My.Computer.FileSystem.CombinePath(My.Computer.FileSystem.SpecialDirectories.Temp, "nextbasic32655842542"), "sf.b"), MyParser.basic_source)
                 Console.WriteLine("Erro... Compilacao nao pode prosseguir" & vbNewLine)
             End If

@@ -1,0 +1,410 @@
+Module MyParser
+    ' o compilador: le basic_source linha a linha, gera a meta (adc_meta) e, da meta, o assembly em Program
+    Public basic_source As String = ""
+    Public Program As String = ""
+    Public meta_op As New List(Of Integer), meta_s As New List(Of String), meta_p1 As New List(Of String), meta_p2 As New List(Of String), meta_re As New List(Of String)
+    Public asm_to_inc As New List(Of String)
+    Public lista_var As New List(Of String), lista_func As New List(Of String), lista_sub As New List(Of String), lista_labels As New List(Of String)
+    Public lista_enum As New List(Of String), lista_var_enum As New List(Of String), lista_byref As New List(Of String)
+    Public Auto_dec_vars, generate_vector_table, compile_relative_pc As Boolean
+    Public Ponteiro_Ram, ponteiro_stack As Long
+    Public pasta_projeto As String = ""
+
+    ' estado da compilacao, reiniciado por zera_indices
+    Public in_sub, in_func, sub_can, idx_write, flag_declare, flag_enum_dec, flag_m_var, get_var_size, in_select, sys_func_flag, signed_, addr_get_flag, flag_bitwise As Boolean
+    Public for_indice, for_att, do_indice, do_att, while_indice, while_att, reg_indice, idx_index, cmp_indice, if_indice, params_passed As Integer
+    Public select_indice, matriz_args_passed, matriz_index, local_stack_alloc, crash_counter As Integer
+    Public if_bck_final_label, actual_statement_size, var_size_t, select_bck_final_label, matriz_dec_size_str, sys_func, accessed_var_type As String
+
+    Dim tipos_basic As String() = {"byte", "word", "integer", "long"}
+    Dim tipos As New Dictionary(Of String, String), locais As New Dictionary(Of String, String)
+    Dim constantes As New Dictionary(Of String, Long), matriz As New Dictionary(Of String, Integer)
+    Dim blocos As New List(Of String())
+    Dim tk As New List(Of String), pos, linha_n As Integer, ram_atual As Long
+    Dim niveis As String() = {"or xor", "and", "= <> < > <= >=", "<< >>", "+ -", "* / mod"}
+    Dim ops_t As String() = {"+", "-", "*", "/", "mod", "<<", ">>", "and", "or", "xor", "=", "<>", "<", ">", "<=", ">="}
+    Dim ops_u As Integer() = {_add, _sub, _mult, _div, _mod, _shiftl, _shiftr, _and, _or, _xor, _iseq, _isdf, _islt, _isgt, _isleq, _isgeq}
+    Dim ops_s As Integer() = {_add, _sub, _smult, _sdiv, _mod, _sshiftl, _sshiftr, _and, _or, _xor, _iseq, _isdf, _islts, _isgts, _isleqs, _isgeqs}
+
+    Public Sub Setup()
+        clr_meta()
+        For Each l In {lista_var, lista_func, lista_sub, lista_labels, lista_enum, lista_var_enum, asm_to_inc}
+            l.Clear()
+        Next
+        tipos.Clear() : locais.Clear() : constantes.Clear() : matriz.Clear() : blocos.Clear()
+        Program = ""
+        Module1.source_map = ""
+    End Sub
+
+    Public Function compilar() As Boolean
+        basic_source = basic_source.Replace(vbCrLf, vbLf).Replace(vbLf, vbNewLine)
+        If Not get_asm_block() Then
+            Console.WriteLine("Erro: bloco _asm_block #__ ... __# _asm_block_end mal formado")
+            Return False
+        End If
+        zera_indices()
+        ram_atual = Ponteiro_Ram
+        Dim linhas = Split(basic_source, vbNewLine)
+        Try
+            For i = 0 To linhas.Length - 1
+                linha_n = i + 1
+                tk = tokens(linhas(i))
+                pos = 0
+                If tk.Count = 0 Then Continue For
+                adc_meta(_comment, "", linhas(i).Trim, linha_n, "")
+                comando()
+                If pos < tk.Count Then erro("simbolo inesperado: " & tk(pos))
+            Next
+            If blocos.Count > 0 Then
+                linha_n = blocos.Last()(3)
+                erro("bloco " & blocos.Last()(0) & " nao fechado")
+            End If
+        Catch ex As Exception
+            crash_counter += 1
+            Console.WriteLine("Erro na linha " & linha_n & ": " & ex.Message)
+            Console.WriteLine(linhas(linha_n - 1).Trim)
+            Return False
+        End Try
+        gera_programa()
+        Return True
+    End Function
+
+    Function tokens(l As String) As List(Of String)
+        Dim r As New List(Of String)
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(l, """[^""]*""|\$\w+|%\w+|\w+|<[=>]|>=|<<|>>|\S")
+            If m.Value = "'" Then Exit For
+            r.Add(If(m.Value.StartsWith(""""), m.Value, m.Value.ToLower))
+        Next
+        Return r
+    End Function
+
+    Function pk() As String
+        Return If(pos < tk.Count, tk(pos), "")
+    End Function
+
+    Function nx() As String
+        nx = pk()
+        pos += 1
+    End Function
+
+    Sub espera(t As String)
+        If nx() <> t Then erro("esperado '" & t & "'")
+    End Sub
+
+    Sub erro(m As String)
+        Throw New Exception(m)
+    End Sub
+
+    Sub alerta(m As String)
+        Console.WriteLine("Alerta na linha " & linha_n & ": " & m)
+        Module1.warnings_alert += 1
+    End Sub
+
+    Function rg(n As Integer) As String
+        Return "d" & n
+    End Function
+
+    Function tam(tp As String) As String
+        Return Mid("bwwl", Array.IndexOf(tipos_basic, tp) + 1, 1)
+    End Function
+
+    Function bytes(tp As String) As Integer
+        Return {1, 2, 2, 4}(Array.IndexOf(tipos_basic, tp))
+    End Function
+
+    Function imed(v As Long) As String
+        Return If(v < 0, "#(-" & -v & ")", "#" & v)
+    End Function
+
+    ' "u": cabe em 16 bits sem sinal; "s": 32 bits com sinal; "c": resultado de comparacao (-1 ou 0)
+    Function tipo_k(v As Long) As String
+        Return If(v < 0 Or v > 65535, "s", "u")
+    End Function
+
+    Function e_numero(t As String) As Boolean
+        Return t <> "" AndAlso (Char.IsDigit(t(0)) Or t(0) = "$" Or t(0) = "%")
+    End Function
+
+    Function e_nome(t As String) As Boolean
+        Return Text.RegularExpressions.Regex.IsMatch(t, "^[a-z_]\w*$")
+    End Function
+
+    Function numero(t As String) As Long
+        numero = get_const("#" & t)
+        If numero = 888888888888 Then erro("numero invalido: " & t)
+    End Function
+
+    Function valor_const() As Long
+        Dim neg = pk() = "-"
+        If neg Then nx()
+        Dim t = nx(), v As Long
+        If e_numero(t) Then
+            v = numero(t)
+        ElseIf constantes.ContainsKey(t) Then
+            v = constantes(t)
+        Else
+            erro("constante esperada: " & t)
+        End If
+        Return If(neg, -v, v)
+    End Function
+
+    Function le_tipo() As String
+        espera("as")
+        le_tipo = nx()
+        If tam(le_tipo) = "" Then erro("tipo desconhecido: " & le_tipo)
+    End Function
+
+    Sub declara(n As String, lista As List(Of String))
+        If Not e_nome(n) Then erro("nome invalido: " & n)
+        If e_identificador_declarado(n) OrElse locais.ContainsKey(n) Then erro("nome ja declarado: " & n)
+        lista.Add(n)
+    End Sub
+
+    Sub declara_global(n As String, tp As String, qtd As Long)
+        declara(n, lista_var)
+        tipos(n) = tp
+        If bytes(tp) > 1 Then ram_atual += ram_atual Mod 2
+        adc_meta(_dec_var, tam(tp), n, "$" & Hex(ram_atual), "$" & Hex(ram_atual + bytes(tp) * qtd))
+        ram_atual += bytes(tp) * qtd
+    End Sub
+
+    Function tipo_var(n As String) As String
+        If locais.ContainsKey(n) Then Return locais(n)
+        If tipos.ContainsKey(n) Then Return tipos(n)
+        If Not Auto_dec_vars Then erro("variavel nao declarada: " & n)
+        declara_global(n, "integer", 1)
+        alerta("variavel " & n & " declarada automaticamente como integer")
+        Return "integer"
+    End Function
+
+    ' poe um valor no proximo registrador da pilha de expressao (d1..d7)
+    Function empilha(op As Integer, s As String, p1 As String, k As String) As String
+        If reg_indice > 7 Then erro("expressao muito complexa")
+        adc_meta(op, s, p1, "", rg(reg_indice))
+        reg_indice += 1
+        Return k
+    End Function
+
+    Function carrega(n As String, operando As String) As String
+        Dim tp = tipo_var(n)
+        accessed_var_type = tp
+        Return empilha(If(tp = "integer", _scopyext, _copyext), tam(tp), operando, If(tp = "byte" Or tp = "word", "u", "s"))
+    End Function
+
+    Function expressao(Optional n As Integer = 0) As String
+        If n = niveis.Length Then Return unario()
+        Dim k = expressao(n + 1)
+        While pk() <> "" AndAlso (" " & niveis(n) & " ").Contains(" " & pk() & " ")
+            Dim op = nx()
+            k = op_bin(op, k, expressao(n + 1))
+        End While
+        Return k
+    End Function
+
+    ' com sinal quando um operando e integer, long ou negativo; * / mod de 16 bits sem sinal usam mulu/divu
+    Function op_bin(op As String, ka As String, kb As String) As String
+        Dim i = Array.IndexOf(ops_t, op)
+        signed_ = ka <> "u" Or kb <> "u"
+        reg_indice -= 1
+        Dim s = If(Not signed_ And i >= 2 And i <= 4, "w", "l")
+        adc_meta(If(signed_, ops_s(i), ops_u(i)), s, rg(reg_indice - 1), rg(reg_indice), rg(reg_indice - 1))
+        If i >= 10 Then Return "c"
+        Return If(Not signed_ And (s = "w" And i <> 2 Or i >= 7), "u", "s")
+    End Function
+
+    Function unario() As String
+        Dim t = pk(), r = rg(reg_indice - 1)
+        If t = "-" Then
+            nx()
+            If e_numero(pk()) Then Return empilha(_copy, "l", "#(-" & nx() & ")", "s")
+            unario()
+            adc_meta(_neg, "l", rg(reg_indice - 1), "", rg(reg_indice - 1))
+            Return "s"
+        End If
+        If t = "not" Then
+            nx()
+            flag_bitwise = unario() <> "c"
+            adc_meta(If(flag_bitwise, _inv, _isnot), "l", rg(reg_indice - 1), "", rg(reg_indice - 1))
+            Return If(flag_bitwise, "s", "c")
+        End If
+        Return primario()
+    End Function
+
+    Function primario() As String
+        Dim t = nx()
+        If t = "(" Then
+            primario = expressao()
+            espera(")")
+        ElseIf e_numero(t) Then
+            Return empilha(_copy, "l", "#" & t, tipo_k(numero(t)))
+        ElseIf constantes.ContainsKey(t) Then
+            Return empilha(_copy, "l", imed(constantes(t)), tipo_k(constantes(t)))
+        ElseIf Not e_nome(t) Then
+            erro("expressao esperada")
+        Else
+            Return carrega(t, t)
+        End If
+    End Function
+
+    Sub atribuicao(n As String)
+        Dim tp = tipo_var(n)
+        espera("=")
+        expressao()
+        actual_statement_size = tam(tp)
+        adc_meta(_copy, actual_statement_size, rg(reg_indice - 1), "", n)
+    End Sub
+
+    Sub comando()
+        reg_indice = 1
+        Dim t = nx()
+        Select Case t
+            Case "dim"
+                Dim n = nx()
+                declara_global(n, le_tipo(), 1)
+            Case "const"
+                Dim n = nx()
+                espera("=")
+                Dim v = valor_const()
+                declara(n, lista_var)
+                constantes(n) = v
+                adc_meta(_dec_const, "", n, imed(v), "")
+            Case "goto", "gosub"
+                adc_meta(If(t = "goto", _jump, _call), "", nx(), "", "")
+            Case "return"
+                adc_meta(_ret, "", "", "", "")
+            Case "end"
+                adc_meta(_jump, "", "__fim", "", "")
+            Case "_asm"
+                espera("(")
+                Dim s = nx()
+                If Not s.StartsWith("""") Then erro("texto esperado")
+                espera(")")
+                adc_meta(_incasm, "", s.Trim(""""c), "", "")
+            Case Else
+                If pk() = ":" Then
+                    nx()
+                    declara(t, lista_labels)
+                    adc_meta(_label, "", t, "", "")
+                Else
+                    atribuicao(t)
+                End If
+        End Select
+    End Sub
+
+    ' gera o assembly somente a partir da meta: inicio, programa principal, parada, corpos e dados, equ
+    Sub gera_programa()
+        Dim nl = vbNewLine, sb As New Text.StringBuilder, linha_asm = 0, mapa = "", ram_fim = "", n = meta_op.Count
+        Dim o = Sub(s As String)
+                    sb.Append(s & nl)
+                    linha_asm += Split(s, nl).Length
+                End Sub
+        Dim sec(n) As Integer, corpo = False
+        For i = 0 To n - 1
+            If meta_op(i) = _dec_func Or meta_op(i) = _comment And i + 1 < n AndAlso meta_op(i + 1) = _dec_func Then corpo = True
+            sec(i) = If(meta_op(i) = _dec_var Or meta_op(i) = _dec_const, 3, If(corpo Or meta_op(i) = _incfile Or meta_op(i) = _constdec, 2, 1))
+            If meta_op(i) = _retd Then corpo = False
+        Next
+        If generate_vector_table Then
+            o("    dc.l $" & Hex(ponteiro_stack) & ",__inicio")
+            o("    dcb.l 62,__rte")
+        End If
+        o("__inicio:" & nl & "    move.l #$" & Hex(ponteiro_stack) & ",sp" & nl & "    lea $" & Hex(Ponteiro_Ram) & ",a0")
+        o("    move.w #(__ram_fim-$" & Hex(Ponteiro_Ram) & ")/2-1,d0" & nl & "__limpa:" & nl & "    clr.w (a0)+" & nl & "    dbra d0,__limpa")
+        o("    move.l #__ram_fim,ram_pointer")
+        For pass = 1 To 3
+            For i = 0 To n - 1
+                If sec(i) <> pass Then Continue For
+                If meta_op(i) = _comment AndAlso i + 1 < n AndAlso meta_op(i + 1) <> _comment AndAlso sec(i + 1) = pass Then mapa &= meta_p2(i) & " " & (linha_asm + 1) & nl
+                If meta_op(i) = _dec_var Then ram_fim = meta_re(i)
+                Dim e = traduz(i)
+                If e <> "" Then o(e)
+            Next
+            If pass = 1 Then o("__fim:" & nl & "    stop #$2700" & nl & "    bra __fim")
+            If pass = 2 And meta_op.Contains(_smult) Then o(rotina("__mul32:|movem.l d0-d3,-(sp)|movem.l 20(sp),d1-d2|move.l d1,d0|mulu.w d2,d0|move.l d1,d3|swap d3|mulu.w d2,d3|swap d2|mulu.w d1,d2|add.w d3,d2|swap d2|clr.w d2|add.l d2,d0|move.l d0,20(sp)|movem.l (sp)+,d0-d3|rts"))
+            If pass = 2 And (meta_op.Contains(_sdiv) Or meta_s.Where(Function(s, i) s = "l" And meta_op(i) = _mod).Any) Then
+                o(rotina("__div32:|movem.l d0-d4,-(sp)|movem.l 24(sp),d1-d2|moveq #0,d4|tst.l d1|bpl.s __dv1|neg.l d1|moveq #3,d4|__dv1:|tst.l d2|bpl.s __dv2|neg.l d2|eori.b #1,d4|__dv2:|moveq #0,d0|moveq #31,d3|__dv3:|add.l d1,d1|addx.l d0,d0|cmp.l d2,d0|bcs.s __dv4|sub.l d2,d0|addq.l #1,d1|__dv4:|dbra d3,__dv3|btst #0,d4|beq.s __dv5|neg.l d1|__dv5:|btst #1,d4|beq.s __dv6|neg.l d0|__dv6:|movem.l d0-d1,24(sp)|movem.l (sp)+,d0-d4|rts"))
+            End If
+            If pass = 2 And generate_vector_table Then o("__rte:" & nl & "    rte")
+        Next
+        o("__ram_fim equ (" & ram_fim & "+1)&-2")
+        Program = sb.ToString
+        Module1.source_map = mapa
+    End Sub
+
+    Function rotina(s As String) As String
+        Return String.Join(vbNewLine, Split(s, "|").Select(Function(l) If(l.EndsWith(":"), l, "    " & l)))
+    End Function
+
+    Dim loc As New Dictionary(Of String, String)
+
+    Function opnd(x As String, ByRef pre As String) As String
+        If x.StartsWith("#") Then Return "#" & get_const(x)
+        Dim m = Text.RegularExpressions.Regex.Match(x, "^(\w+)\((d\d)\)$")
+        If m.Success Then
+            pre &= "    lea " & opnd(m.Groups(1).Value, pre) & ",a0" & vbNewLine
+            Return "0(a0," & m.Groups(2).Value & ".l)"
+        End If
+        If Not loc.ContainsKey(x) Then Return x
+        If Not lista_byref.Contains(x) Then Return loc(x) & "(a6)"
+        pre &= "    movea.l " & loc(x) & "(a6),a0" & vbNewLine
+        Return "(a0)"
+    End Function
+
+    Function traduz(i As Integer) As String
+        Dim op = meta_op(i), s = "." & meta_s(i), x = meta_p1(i), y = meta_p2(i), r = meta_re(i), pre = "", nl = vbNewLine + "    "
+        If Array.IndexOf({_comment, _dec_func, _label, _jump, _call, _dec_local_v, _dec_local_r, _dec_const, _dec_var, _incasm, _incfile, _constdec}, op) < 0 Then
+            x = opnd(x, pre)
+            y = opnd(y, pre)
+            r = opnd(r, pre)
+        End If
+        Dim e = "", ext = nl & "ext.w " & r & nl & "ext.l " & r
+        Select Case op
+            Case _comment : Return "; " & x
+            Case _ret : e = "rts"
+            Case _retd : e = "unlk a6" & nl & "rts"
+            Case _dec_func
+                loc.Clear()
+                lista_byref.Clear()
+                Return x & ":"
+            Case _label : Return x & ":"
+            Case _jump : e = If(compile_relative_pc, "bra ", "jmp ") & x
+            Case _call : e = If(compile_relative_pc, "bsr ", "jsr ") & x
+            Case _lv_pointer : e = "lea " & x & ",a0" & nl & "move.l a0," & r
+            Case _stack_alloc : e = "link a6,#-" & get_const(meta_p1(i))
+            Case _stack_dealoc : e = "lea " & get_const(meta_p1(i)) & "(sp),sp"
+            Case _backup : e = "movem.l " & x & ",-(sp)"
+            Case _backdown : e = "movem.l (sp)+," & x
+            Case _setb, _clrb : e = "move" & s & " " & x & ",d0" & nl & If(op = _setb, "bset ", "bclr ") & y & ",d0" & nl & "move" & s & " d0," & x
+            Case _isbit_s : e = "btst " & y & "," & x & nl & "sne " & r & ext
+            Case _dec_local_v, _dec_local_r
+                loc(x) = y
+                If op = _dec_local_r Then lista_byref.Add(x)
+                Return ""
+            Case _dec_const : Return x & " equ " & get_const(y)
+            Case _dec_var : Return x & " equ " & y
+            Case _copyext : e = "move" & s & " " & x & "," & r & If(s = ".l", "", nl & "and.l #$" & If(s = ".b", "FF", "FFFF") & "," & r)
+            Case _scopyext : e = "move" & s & " " & x & "," & r & If(s = ".b", nl & "ext.w " & r, "") & nl & "ext.l " & r
+            Case _incasm
+                If x.StartsWith("asm_to_inc(") Then Return asm_to_inc(CInt(x.Substring(11).TrimEnd(")"c))).TrimEnd
+                Return x
+            Case _copy : e = "move" & s & " " & x & "," & r
+            Case _copyesp : e = "move.l " & x & ",-(sp)"
+            Case _jmpdfz : e = "tst.l " & x & nl & "bne " & r
+            Case _jmpeq : e = "cmp.l " & y & "," & x & nl & "beq " & r
+            Case _isnot To _isgts : e = If(op = _isnot, "tst.l " & x, "cmp.l " & y & "," & x) & nl & "s" & Split("eq ne eq ls cc cs hi le ge lt gt")(op - _isnot) & " " & r & ext
+            Case _neg, _inv : e = If(op = _neg, "neg.l ", "not.l ") & x
+            Case _mult : e = "mulu.w " & y & "," & x
+            Case _div, _sdiv, _mod
+                If s = ".l" Or op = _sdiv Then
+                    e = "move.l " & y & ",-(sp)" & nl & "move.l " & x & ",-(sp)" & nl & "jsr __div32" & nl & If(op = _sdiv, "addq.l #4,sp" & nl & "move.l (sp)+," & x, "move.l (sp)+," & x & nl & "addq.l #4,sp")
+                Else
+                    e = "divu.w " & y & "," & x & If(op = _mod, nl & "swap " & x, "") & nl & "and.l #$FFFF," & x
+                End If
+            Case _smult : e = "move.l " & y & ",-(sp)" & nl & "move.l " & x & ",-(sp)" & nl & "jsr __mul32" & nl & "move.l (sp)+," & x & nl & "addq.l #4,sp"
+            Case _incfile : Return x & ":" & nl & "incbin """ & y & """" & nl & "even"
+            Case _constdec : Return x & ":" & nl & "dc" & s & " " & y & nl & "even"
+            Case Else : e = Split("add sub mul smul div sdiv mod asl lsl asr lsr and or eor")(op - _add) & ".l " & y & "," & x
+        End Select
+        Return pre & "    " & e
+    End Function
+End Module
