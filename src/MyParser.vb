@@ -273,7 +273,94 @@ Module MyParser
             Case "return"
                 adc_meta(_ret, "", "", "", "")
             Case "end"
-                adc_meta(_jump, "", "__fim", "", "")
+                If pos = tk.Count Then
+                    pula("__fim")
+                    Exit Select
+                End If
+                Dim w = nx(), b = fecha(w, "end " & w)
+                If w = "if" Or w = "select" Then
+                    rotulo(b(1) & "_" & b(2))
+                    rotulo(b(1) & "_f")
+                End If
+                If w = "select" Then adc_meta(_stack_dealoc, "", "#4", "", "")
+            Case "if"
+                if_indice += 1
+                Dim b = "__if" & if_indice
+                salto(b & "_1", True)
+                espera("then")
+                If pos < tk.Count Then
+                    comando()
+                    rotulo(b & "_1")
+                Else
+                    blocos.Add({"if", b, "1", linha_n})
+                End If
+            Case "elseif", "else"
+                Dim b = topo("if", t)
+                pula(b(1) & "_f")
+                rotulo(b(1) & "_" & b(2))
+                b(2) += 1
+                If t = "elseif" Then
+                    salto(b(1) & "_" & b(2), True)
+                    espera("then")
+                End If
+            Case "for"
+                Dim v = pk(), st As Long = 1
+                atribuicao(nx())
+                espera("to")
+                Dim i0 = pos
+                While pk() <> "" And pk() <> "step"
+                    pos += 1
+                End While
+                Dim lim = String.Join(" ", tk.GetRange(i0, pos - i0))
+                If nx() = "step" Then st = valor_const()
+                for_indice += 1
+                Dim b = "__for" & for_indice
+                rotulo(b)
+                avalia(v & If(st < 0, " >= (", " <= (") & lim & ")", Sub() salto(b & "_f", True))
+                blocos.Add({"for", b, v, linha_n, st})
+            Case "next"
+                Dim b = fecha("for", t)
+                If pos < tk.Count AndAlso nx() <> b(2) Then erro("next " & tk(pos - 1) & " nao fecha for " & b(2))
+                avalia(b(2) & " = " & b(2) & " + (" & b(4) & ")", AddressOf comando)
+                fim_laco(b)
+            Case "do"
+                do_indice += 1
+                Dim b = "__do" & do_indice
+                rotulo(b)
+                If pos < tk.Count Then condicao(b & "_f", True)
+                blocos.Add({"do", b, "", linha_n})
+            Case "loop"
+                Dim b = fecha("do", t)
+                If pos < tk.Count Then condicao(b(1), False) : rotulo(b(1) & "_f") Else fim_laco(b)
+            Case "while"
+                while_indice += 1
+                Dim b = "__wh" & while_indice
+                rotulo(b)
+                salto(b & "_f", True)
+                blocos.Add({"while", b, "", linha_n})
+            Case "wend"
+                fim_laco(fecha("while", t))
+            Case "select"
+                espera("case")
+                select_indice += 1
+                expressao()
+                adc_meta(_copyesp, "l", "d1", "", "")
+                blocos.Add({"select", "__sel" & select_indice, "0", linha_n})
+            Case "case"
+                Dim b = topo("select", t)
+                If b(2) > 0 Then pula(b(1) & "_f")
+                rotulo(b(1) & "_" & b(2))
+                b(2) += 1
+                If pk() = "else" Then
+                    nx()
+                Else
+                    adc_meta(_copy, "l", "(sp)", "", "d1")
+                    Do
+                        adc_meta(_jmpeq, "l", "d1", imed(valor_const()), b(1) & "_c" & b(2))
+                    Loop While pk() = "," AndAlso nx() = ","
+                    pula(b(1) & "_" & b(2))
+                    rotulo(b(1) & "_c" & b(2))
+                End If
             Case "_asm"
                 espera("(")
                 Dim s = nx()
@@ -289,6 +376,53 @@ Module MyParser
                     atribuicao(t)
                 End If
         End Select
+    End Sub
+
+    Sub rotulo(l As String)
+        adc_meta(_label, "", l, "", "")
+    End Sub
+
+    Sub pula(l As String)
+        adc_meta(_jump, "", l, "", "")
+    End Sub
+
+    ' avalia a condicao e salta para l quando ela e zero (ou quando nao e)
+    Sub salto(l As String, se_zero As Boolean)
+        reg_indice = 1
+        expressao()
+        adc_meta(If(se_zero, _jmpeq, _jmpdfz), "l", "d1", If(se_zero, "#0", ""), l)
+    End Sub
+
+    Sub condicao(l As String, sair As Boolean)
+        Dim w = nx()
+        If w <> "while" And w <> "until" Then erro("esperado while ou until")
+        salto(l, (w = "while") = sair)
+    End Sub
+
+    ' volta ao inicio do laco; o rotulo _f e a saida
+    Sub fim_laco(b As String())
+        pula(b(1))
+        rotulo(b(1) & "_f")
+    End Sub
+
+    Function topo(t As String, palavra As String) As String()
+        If blocos.Count = 0 OrElse blocos.Last()(0) <> t Then erro(palavra & " sem " & t)
+        Return blocos.Last()
+    End Function
+
+    Function fecha(t As String, palavra As String) As String()
+        fecha = topo(t, palavra)
+        blocos.RemoveAt(blocos.Count - 1)
+    End Function
+
+    ' compila um texto gerado pelo proprio compilador (condicao e passo do for)
+    Sub avalia(texto As String, acao As Action)
+        Dim tk0 = tk, p0 = pos
+        tk = tokens(texto)
+        pos = 0
+        acao()
+        tk = tk0
+        pos = p0
     End Sub
 
     ' gera o assembly somente a partir da meta: inicio, programa principal, parada, corpos e dados, equ

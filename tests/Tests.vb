@@ -159,4 +159,131 @@ return")
         Assert.Contains("Erro na linha 3: nome ja declarado: x", Compila("dim x as word" & vbLf & "X:"))
         Assert.Equal(1, Codigo)
     End Sub
+
+    <Fact>
+    Sub If_elseif_else()
+        Executa("dim k as word
+dim a as word
+dim b as word
+for k = 0 to 2
+if k = 0 then
+a = a + 1
+elseif k = 1 then
+a = a + 10
+else
+a = a + 100
+end if
+if k then b = b + 1
+next")
+        Assert.Equal({111L, 2}, {V("a"), V("b")})
+    End Sub
+
+    <Fact>
+    Sub For_com_passo()
+        Executa("dim i as integer
+dim w as word
+dim s as long
+dim n as long
+for i = 10 to -5 step -3
+s = s + i
+next i
+for w = 0 to 20 step 5
+n = n + w
+next
+for w = 5 to 4
+n = 1000
+next")
+        Assert.Equal({15L, 50, 65528}, {V("s", 4), V("n", 4), V("i")})
+    End Sub
+
+    <Fact>
+    Sub Do_loop()
+        Executa("dim a as word
+dim b as word
+dim c as word
+dim d as word
+dim e as word
+do while a < 7
+a = a + 1
+loop
+do until b >= 3
+b = b + 1
+loop
+do
+c = c + 2
+loop while c < 5
+do
+d = d + 1
+loop until d = 4
+do
+e = e + 1
+if e = 9 then goto fora
+loop
+fora:")
+        Assert.Equal({7L, 3, 6, 4, 9}, {V("a"), V("b"), V("c"), V("d"), V("e")})
+    End Sub
+
+    <Fact>
+    Sub While_wend()
+        Executa("dim n as word
+dim s as word
+while n < 4
+n = n + 1
+s = s + n
+wend
+while 0
+s = 0
+wend")
+        Assert.Equal(10, V("s"))
+    End Sub
+
+    <Fact>
+    Sub Select_case()
+        Executa("dim k as integer
+dim s as long
+for k = -1 to 4
+select case k * 2
+case -2
+s = s + 1
+case 0, 4
+s = s + 10
+case else
+s = s + 100
+end select
+next")
+        Assert.Equal(321, V("s", 4))
+    End Sub
+
+    <Fact>
+    Sub Blocos_aninhados()
+        Executa("dim i as word
+dim j as word
+dim u as long
+if 1 then
+while j < 5
+select case j
+case 0, 2
+for i = 1 to 3
+do
+u = u + 1
+loop until u mod 4 = 0
+next
+case 1
+u = u + 1000
+case else
+if j = 4 then u = u + 10000
+end select
+j = j + 1
+wend
+end if")
+        Assert.Equal(11024, V("u", 4))
+    End Sub
+
+    <Fact>
+    Sub Bloco_errado()
+        Assert.Contains("Erro na linha 4: wend sem while", Compila("dim i as word" & vbLf & "do" & vbLf & "wend"))
+        Assert.Contains("Erro na linha 5: next j nao fecha for i", Compila("dim i as word" & vbLf & "dim j as word" & vbLf & "for i = 1 to 2" & vbLf & "next j"))
+        Assert.Contains("Erro na linha 3: bloco while nao fechado", Compila("dim i as word" & vbLf & "while i < 3" & vbLf & "i = i + 1"))
+        Assert.Equal(1, Codigo)
+    End Sub
 End Class
