@@ -20,6 +20,7 @@ Module MyParser
     Dim tipos As New Dictionary(Of String, String), locais As New Dictionary(Of String, String)
     Dim constantes As New Dictionary(Of String, Long), matriz As New Dictionary(Of String, Integer)
     Dim blocos As New List(Of String())
+    Dim assinatura As New Dictionary(Of String, String), retorno As New Dictionary(Of String, String), declarados As New List(Of String)
     Dim tk As New List(Of String), pos, linha_n As Integer, ram_atual As Long
     Dim niveis As String() = {"or xor", "and", "= <> < > <= >=", "<< >>", "+ -", "* / mod"}
     Dim ops_t As String() = {"+", "-", "*", "/", "mod", "<<", ">>", "and", "or", "xor", "=", "<>", "<", ">", "<=", ">="}
@@ -32,6 +33,7 @@ Module MyParser
             l.Clear()
         Next
         tipos.Clear() : locais.Clear() : constantes.Clear() : matriz.Clear() : blocos.Clear()
+        assinatura.Clear() : retorno.Clear() : declarados.Clear()
         Program = ""
         Module1.source_map = ""
     End Sub
@@ -157,7 +159,7 @@ Module MyParser
     Sub declara(n As String, lista As List(Of String))
         If Not e_nome(n) Then erro("nome invalido: " & n)
         If e_identificador_declarado(n) OrElse locais.ContainsKey(n) Then erro("nome ja declarado: " & n)
-        lista.Add(n)
+        lista?.Add(n)
     End Sub
 
     Sub declara_global(n As String, tp As String, qtd As Long)
@@ -186,8 +188,11 @@ Module MyParser
     End Function
 
     Function carrega(n As String, operando As String) As String
-        Dim tp = tipo_var(n)
-        accessed_var_type = tp
+        accessed_var_type = tipo_var(n)
+        Return carrega_tipo(accessed_var_type, operando)
+    End Function
+
+    Function carrega_tipo(tp As String, operando As String) As String
         Return empilha(If(tp = "integer", _scopyext, _copyext), tam(tp), operando, If(tp = "byte" Or tp = "word", "u", "s"))
     End Function
 
@@ -239,6 +244,8 @@ Module MyParser
             Return empilha(_copy, "l", "#" & t, tipo_k(numero(t)))
         ElseIf constantes.ContainsKey(t) Then
             Return empilha(_copy, "l", imed(constantes(t)), tipo_k(constantes(t)))
+        ElseIf assinatura.ContainsKey(t) Then
+            Return chamada(t, True)
         ElseIf Not e_nome(t) Then
             erro("expressao esperada")
         Else
@@ -259,8 +266,14 @@ Module MyParser
         Dim t = nx()
         Select Case t
             Case "dim"
-                Dim n = nx()
-                declara_global(n, le_tipo(), 1)
+                Dim n = nx(), tp = le_tipo()
+                If in_sub Or in_func Then
+                    local_stack_alloc += bytes(tp)
+                    If bytes(tp) > 1 Then local_stack_alloc += local_stack_alloc Mod 2
+                    declara_local(n, tp, _dec_local_v, -local_stack_alloc)
+                Else
+                    declara_global(n, tp, 1)
+                End If
             Case "const"
                 Dim n = nx()
                 espera("=")
@@ -271,7 +284,17 @@ Module MyParser
             Case "goto", "gosub"
                 adc_meta(If(t = "goto", _jump, _call), "", nx(), "", "")
             Case "return"
-                adc_meta(_ret, "", "", "", "")
+                If in_func Then
+                    expressao()
+                    adc_meta(_copy, "l", "d1", "", "d0")
+                End If
+                If in_sub Or in_func Then pula("__r_" & blocos(0)(1)) Else adc_meta(_ret, "", "", "", "")
+            Case "sub", "function"
+                corpo(t)
+            Case "declare"
+                flag_declare = True
+                corpo(nx())
+                flag_declare = False
             Case "end"
                 If pos = tk.Count Then
                     pula("__fim")
@@ -283,6 +306,14 @@ Module MyParser
                     rotulo(b(1) & "_f")
                 End If
                 If w = "select" Then adc_meta(_stack_dealoc, "", "#4", "", "")
+                If w = "sub" Or w = "function" Then
+                    rotulo("__r_" & b(1))
+                    adc_meta(_retd, "", b(1), "", "")
+                    meta_p1(b(2)) = "#" & local_stack_alloc + local_stack_alloc Mod 2
+                    locais.Clear()
+                    in_sub = False
+                    in_func = False
+                End If
             Case "if"
                 if_indice += 1
                 Dim b = "__if" & if_indice
@@ -372,11 +403,81 @@ Module MyParser
                     nx()
                     declara(t, lista_labels)
                     adc_meta(_label, "", t, "", "")
+                ElseIf assinatura.ContainsKey(t) Then
+                    chamada(t, False)
                 Else
                     atribuicao(t)
                 End If
         End Select
     End Sub
+
+    Sub declara_local(n As String, tp As String, op As Integer, d As Integer)
+        declara(n, Nothing)
+        locais(n) = tp
+        adc_meta(op, tam(tp), n, d, "")
+    End Sub
+
+    ' sub ou function (com corpo, ou so declarada com declare): parametros de 4 bytes na pilha, o primeiro mais fundo
+    Sub corpo(t As String)
+        If t <> "sub" And t <> "function" Then erro("esperado sub ou function")
+        If blocos.Count > 0 Then erro(t & " dentro de outro bloco")
+        Dim n = nx(), ps As New List(Of String())
+        If flag_declare OrElse Not declarados.Remove(n) Then declara(n, If(t = "sub", lista_sub, lista_func))
+        espera("(")
+        While pk() <> ")" And pk() <> ""
+            If ps.Count > 0 Then espera(",")
+            Dim r = pk() = "byref"
+            If r Then nx()
+            ps.Add({nx(), le_tipo(), If(r, "r", "v")})
+        End While
+        espera(")")
+        assinatura(n) = String.Concat(ps.Select(Function(p) p(2)))
+        retorno(n) = If(t = "function", le_tipo(), "")
+        If flag_declare Then
+            declarados.Add(n)
+            Return
+        End If
+        in_sub = t = "sub"
+        in_func = Not in_sub
+        local_stack_alloc = 0
+        adc_meta(_dec_func, "", n, "", "")
+        adc_meta(_stack_alloc, "", "#0", "", "")
+        blocos.Add({t, n, meta_op.Count - 1, linha_n})
+        For i = 0 To ps.Count - 1
+            Dim d = 8 + 4 * (ps.Count - 1 - i)
+            declara_local(ps(i)(0), ps(i)(1), If(ps(i)(2) = "r", _dec_local_r, _dec_local_v), If(ps(i)(2) = "r", d, d + 4 - bytes(ps(i)(1))))
+        Next
+    End Sub
+
+    ' os registradores em uso sao guardados; os argumentos vao na pilha; o resultado volta em d0
+    Function chamada(n As String, em_expressao As Boolean) As String
+        Dim k = reg_indice, sig = assinatura(n)
+        If em_expressao And retorno(n) = "" Then erro("sub nao retorna valor: " & n)
+        If k > 1 Then adc_meta(_backup, "l", "d1-" & rg(k - 1), "", "")
+        espera("(")
+        Dim np = 0
+        While pk() <> ")" And pk() <> ""
+            If np > 0 Then espera(",")
+            If np < sig.Length AndAlso sig(np) = "r" Then
+                Dim v = nx()
+                If Not (locais.ContainsKey(v) OrElse tipos.ContainsKey(v) AndAlso Not matriz.ContainsKey(v)) Or pk() <> "," And pk() <> ")" Then erro("byref exige uma variavel")
+                adc_meta(_lv_pointer, "l", v, "", rg(k))
+            Else
+                expressao()
+            End If
+            adc_meta(_copyesp, "l", rg(k), "", "")
+            reg_indice = k
+            np += 1
+        End While
+        espera(")")
+        params_passed = np
+        If np <> sig.Length Then erro("numero de argumentos errado em " & n)
+        adc_meta(_call, "", n, "", "")
+        If np > 0 Then adc_meta(_stack_dealoc, "", "#" & 4 * np, "", "")
+        If k > 1 Then adc_meta(_backdown, "l", "d1-" & rg(k - 1), "", "")
+        If retorno(n) = "" Then Return ""
+        Return carrega_tipo(retorno(n), "d0")
+    End Function
 
     Sub rotulo(l As String)
         adc_meta(_label, "", l, "", "")

@@ -286,4 +286,59 @@ end if")
         Assert.Contains("Erro na linha 3: bloco while nao fechado", Compila("dim i as word" & vbLf & "while i < 3" & vbLf & "i = i + 1"))
         Assert.Equal(1, Codigo)
     End Sub
+
+    <Fact>
+    Sub Sub_com_byref()
+        Executa("dim k as integer
+sub soma_em(x as word, byref y as integer)
+dim t as long
+t = 5
+y = y + x + t
+end sub
+sub duas_vezes(byref z as integer)
+soma_em(1, z)
+soma_em(2, z)
+end sub
+k = -100
+duas_vezes(k)")
+        Assert.Equal(-87, CShort(V("k") - 65536))
+    End Sub
+
+    <Fact>
+    Sub Funcao_recursiva_e_resultados_parciais()
+        Executa("dim f as long
+dim t as long
+function fat(n as long) as long
+if n <= 1 then return 1
+return n * fat(n - 1)
+end function
+function soma(a as long, b as long) as long
+return a + b
+end function
+f = fat(10)
+t = 7 + soma(1, soma(2, 3)) * 2 - soma(4, 5)")
+        Assert.Equal({3628800L, 10}, {V("f", 4), V("t", 4)})
+    End Sub
+
+    <Fact>
+    Sub Declare_de_rotina_em_assembly()
+        Executa("declare function dobro(x as long, y as long) as long
+dim g as long
+g = 1 + dobro(21, 100)
+end
+_asm_block #__
+dobro:
+    move.l 8(sp),d0
+    add.l d0,d0
+    add.l 4(sp),d0
+    rts
+__# _asm_block_end")
+        Assert.Equal(143, V("g", 4))
+    End Sub
+
+    <Fact>
+    Sub Chamada_com_argumentos_errados()
+        Assert.Contains("Erro na linha 4: numero de argumentos errado em s", Compila("sub s(a as word)" & vbLf & "end sub" & vbLf & "s(3, 4)"))
+        Assert.Equal(1, Codigo)
+    End Sub
 End Class
