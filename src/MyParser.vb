@@ -21,11 +21,11 @@ Module MyParser
     Dim constantes As New Dictionary(Of String, Long), matriz As New Dictionary(Of String, Integer)
     Dim blocos As New List(Of String())
     Dim assinatura As New Dictionary(Of String, String), retorno As New Dictionary(Of String, String), declarados As New List(Of String)
-    Dim tk As New List(Of String), pos, linha_n As Integer, ram_atual As Long
+    Dim tk As New List(Of String), pos, linha_n As Integer, ram_atual, enum_v As Long
     Dim niveis As String() = {"or xor", "and", "= <> < > <= >=", "<< >>", "+ -", "* / mod"}
-    Dim ops_t As String() = {"+", "-", "*", "/", "mod", "<<", ">>", "and", "or", "xor", "=", "<>", "<", ">", "<=", ">="}
-    Dim ops_u As Integer() = {_add, _sub, _mult, _div, _mod, _shiftl, _shiftr, _and, _or, _xor, _iseq, _isdf, _islt, _isgt, _isleq, _isgeq}
-    Dim ops_s As Integer() = {_add, _sub, _smult, _sdiv, _mod, _sshiftl, _sshiftr, _and, _or, _xor, _iseq, _isdf, _islts, _isgts, _isleqs, _isgeqs}
+    Dim ops_t As String() = {"+", "-", "*", "/", "mod", "<<", ">>", "and", "or", "xor", "=", "<>", "<", ">", "<=", ">=", "isbit"}
+    Dim ops_u As Integer() = {_add, _sub, _mult, _div, _mod, _shiftl, _shiftr, _and, _or, _xor, _iseq, _isdf, _islt, _isgt, _isleq, _isgeq, _isbit_s}
+    Dim ops_s As Integer() = {_add, _sub, _smult, _sdiv, _mod, _sshiftl, _sshiftr, _and, _or, _xor, _iseq, _isdf, _islts, _isgts, _isleqs, _isgeqs, _isbit_s}
 
     Public Sub Setup()
         clr_meta()
@@ -246,19 +246,63 @@ Module MyParser
             Return empilha(_copy, "l", imed(constantes(t)), tipo_k(constantes(t)))
         ElseIf assinatura.ContainsKey(t) Then
             Return chamada(t, True)
+        ElseIf t = "isbit" Then
+            espera("(")
+            Dim k = expressao()
+            espera(",")
+            Dim kb = expressao()
+            espera(")")
+            Return op_bin(t, k, kb)
+        ElseIf t = "addressof" Then
+            espera("(")
+            Dim v = nx()
+            tipo_var(v)
+            espera(")")
+            Return empilha(_lv_pointer, "l", v, "s")
         ElseIf Not e_nome(t) Then
             erro("expressao esperada")
+        ElseIf matriz.ContainsKey(t) Then
+            Dim o = indice(t)
+            reg_indice -= 1
+            Return carrega(t, o)
         Else
             Return carrega(t, t)
         End If
     End Function
 
+    ' deslocamento em bytes do elemento t(i) ou t(i, j), deixado na pilha de expressao
+    Function indice(t As String) As String
+        espera("(")
+        Dim k = expressao(), b = bytes(tipo_var(t))
+        If matriz(t) > 0 Then
+            espera(",")
+            k = op_bin("+", op_bin("*", k, empilha(_copy, "l", imed(matriz(t)), "u")), expressao())
+        End If
+        espera(")")
+        If b > 1 Then op_bin("<<", k, empilha(_copy, "l", If(b = 2, "#1", "#2"), "u"))
+        Return t & "(" & rg(reg_indice - 1) & ")"
+    End Function
+
     Sub atribuicao(n As String)
-        Dim tp = tipo_var(n)
+        Dim tp = tipo_var(n), alvo = If(matriz.ContainsKey(n), indice(n), n)
         espera("=")
         expressao()
         actual_statement_size = tam(tp)
-        adc_meta(_copy, actual_statement_size, rg(reg_indice - 1), "", n)
+        adc_meta(_copy, actual_statement_size, rg(reg_indice - 1), "", alvo)
+    End Sub
+
+    Sub define_const(n As String, v As Long, lista As List(Of String))
+        declara(n, lista)
+        constantes(n) = v
+        adc_meta(_dec_const, "", n, imed(v), "")
+    End Sub
+
+    ' tabela de constantes ou arquivo incluido na ROM, lido como n(i)
+    Sub declara_rom(n As String, tp As String, op As Integer, p2 As String)
+        declara(n, lista_var)
+        tipos(n) = tp
+        matriz(n) = 0
+        adc_meta(op, tam(tp), n, p2, "")
     End Sub
 
     Sub comando()
@@ -266,8 +310,22 @@ Module MyParser
         Dim t = nx()
         Select Case t
             Case "dim"
-                Dim n = nx(), tp = le_tipo()
-                If in_sub Or in_func Then
+                Dim n = nx(), qtd As Long = 1
+                If pk() = "(" Then
+                    nx()
+                    qtd = valor_const() + 1
+                    matriz(n) = 0
+                    If pk() = "," Then
+                        nx()
+                        matriz(n) = valor_const() + 1
+                        qtd *= matriz(n)
+                    End If
+                    espera(")")
+                End If
+                Dim tp = le_tipo()
+                If matriz.ContainsKey(n) Then
+                    declara_global(n, tp, qtd)
+                ElseIf in_sub Or in_func Then
                     local_stack_alloc += bytes(tp)
                     If bytes(tp) > 1 Then local_stack_alloc += local_stack_alloc Mod 2
                     declara_local(n, tp, _dec_local_v, -local_stack_alloc)
@@ -276,11 +334,40 @@ Module MyParser
                 End If
             Case "const"
                 Dim n = nx()
-                espera("=")
-                Dim v = valor_const()
-                declara(n, lista_var)
-                constantes(n) = v
-                adc_meta(_dec_const, "", n, imed(v), "")
+                If pk() = "(" Then
+                    nx()
+                    espera(")")
+                    Dim tp = le_tipo(), vs = ""
+                    espera("=")
+                    espera("{")
+                    Do
+                        vs &= "," & valor_const()
+                    Loop While nx() = ","
+                    pos -= 1
+                    espera("}")
+                    declara_rom(n, tp, _constdec, vs.Substring(1))
+                Else
+                    espera("=")
+                    define_const(n, valor_const(), lista_var)
+                End If
+            Case "enum"
+                declara(nx(), lista_enum)
+                flag_enum_dec = True
+                enum_v = 0
+                blocos.Add({"enum", "", "", linha_n})
+            Case "incfile"
+                Dim n = nx()
+                espera(",")
+                Dim f = IO.Path.Combine(pasta_projeto, nx().Trim(""""c))
+                If Not IO.File.Exists(f) Then erro("arquivo nao encontrado: " & f)
+                declara_rom(n, "byte", _incfile, f)
+            Case "setb", "clrb"
+                espera("(")
+                Dim v = nx(), tp = tipo_var(v)
+                espera(",")
+                expressao()
+                espera(")")
+                adc_meta(If(t = "setb", _setb, _clrb), tam(tp), v, "d1", "")
             Case "goto", "gosub"
                 adc_meta(If(t = "goto", _jump, _call), "", nx(), "", "")
             Case "return"
@@ -306,6 +393,7 @@ Module MyParser
                     rotulo(b(1) & "_f")
                 End If
                 If w = "select" Then adc_meta(_stack_dealoc, "", "#4", "", "")
+                If w = "enum" Then flag_enum_dec = False
                 If w = "sub" Or w = "function" Then
                     rotulo("__r_" & b(1))
                     adc_meta(_retd, "", b(1), "", "")
@@ -399,7 +487,14 @@ Module MyParser
                 espera(")")
                 adc_meta(_incasm, "", s.Trim(""""c), "", "")
             Case Else
-                If pk() = ":" Then
+                If flag_enum_dec Then
+                    If pk() = "=" Then
+                        nx()
+                        enum_v = valor_const()
+                    End If
+                    define_const(t, enum_v, lista_var_enum)
+                    enum_v += 1
+                ElseIf pk() = ":" Then
                     nx()
                     declara(t, lista_labels)
                     adc_meta(_label, "", t, "", "")

@@ -39,6 +39,10 @@ Module Helper
         Next
     End Sub
 
+    Function Endereco(nome As String) As Long
+        Return simbolos(nome) + &H800000
+    End Function
+
     ' valor sem sinal da variavel com n bytes; um long volta com sinal
     Function V(nome As String, Optional n As Integer = 2) As Long
         Dim r As Long

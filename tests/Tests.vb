@@ -341,4 +341,73 @@ __# _asm_block_end")
         Assert.Contains("Erro na linha 4: numero de argumentos errado em s", Compila("sub s(a as word)" & vbLf & "end sub" & vbLf & "s(3, 4)"))
         Assert.Equal(1, Codigo)
     End Sub
+
+    <Fact>
+    Sub Matrizes()
+        Executa("dim t(10) as word
+dim m(2, 3) as byte
+dim l(4) as long
+dim i as integer
+dim j as integer
+dim s as long
+for i = 0 to 10
+t(i) = i * i
+l(i mod 5) = -i
+next
+for i = 0 to 2
+for j = 0 to 3
+m(i, j) = i * 10 + j
+next
+next
+s = t(3) + t(10) + l(4) * 1000 + m(2, 3) * 100000 + m(1, 0) * 10000000")
+        Assert.Equal(102291109, V("s", 4))
+    End Sub
+
+    <Fact>
+    Sub Enumeracao()
+        Executa("enum Cor
+vermelho
+verde
+azul = 10
+roxo
+end enum
+dim e as long
+e = azul + roxo * 100 + verde * 1000 + vermelho")
+        Assert.Equal(2110, V("e", 4))
+    End Sub
+
+    <Fact>
+    Sub Tabela_e_incfile()
+        File.WriteAllBytes(Pasta & "/dados.bin", {1, 2, 255, 16})
+        Executa("const tabela() as word = {10, 20, 30, -1}
+incfile sprite, ""dados.bin""
+dim i as word
+dim tb as long
+dim fb as long
+for i = 0 to 3
+tb = tb + tabela(i)
+fb = fb * 256 + sprite(i)
+next")
+        Assert.Equal({65595L, &H102FF10}, {V("tb", 4), V("fb", 4)})
+    End Sub
+
+    <Fact>
+    Sub Bits_e_addressof()
+        Executa("dim x as word
+dim bits as long
+dim ad as long
+setb(x, 15)
+setb(x, 2)
+clrb(x, 2)
+setb(x, 0)
+bits = isbit(x, 15) * 10 + isbit(x, 1) + (isbit(5, 2) and 7)
+ad = addressof(bits)")
+        Assert.Equal({32769L, -3, Endereco("bits")}, {V("x"), V("bits", 4), V("ad", 4)})
+    End Sub
+
+    <Fact>
+    Sub Incfile_inexistente()
+        Assert.Contains("Erro na linha 3: arquivo nao encontrado: " & Pasta & "/nao.bin", Compila("dim x as word" & vbLf & "incfile foo, ""nao.bin"""))
+        Assert.Equal(1, Codigo)
+    End Sub
 End Class
