@@ -107,7 +107,8 @@ Module MyParser
     End Function
 
     Function tam(tp As String) As String
-        Return Mid("bwwl", Array.IndexOf(tipos_basic, tp) + 1, 1)
+        Dim i = Array.IndexOf(tipos_basic, tp)
+        Return If(i < 0, "", "bwwl".Substring(i, 1))
     End Function
 
     Function bytes(tp As String) As Integer
@@ -132,7 +133,11 @@ Module MyParser
     End Function
 
     Function numero(t As String) As Long
-        numero = get_const("#" & t)
+        Try
+            numero = get_const("#" & t)
+        Catch
+            numero = 888888888888
+        End Try
         If numero = 888888888888 Then erro("numero invalido: " & t)
     End Function
 
@@ -218,7 +223,7 @@ Module MyParser
     End Function
 
     Function unario() As String
-        Dim t = pk(), r = rg(reg_indice - 1)
+        Dim t = pk()
         If t = "-" Then
             nx()
             If e_numero(pk()) Then Return empilha(_copy, "l", "#(-" & nx() & ")", "s")
