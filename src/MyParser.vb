@@ -243,8 +243,9 @@ Module MyParser
     Function primario() As String
         Dim t = nx()
         If t = "(" Then
-            primario = expressao()
+            Dim kp = expressao()
             espera(")")
+            Return kp
         ElseIf e_numero(t) Then
             Return empilha(_copy, "l", "#" & t, tipo_k(numero(t)))
         ElseIf constantes.ContainsKey(t) Then
@@ -264,15 +265,12 @@ Module MyParser
             tipo_var(v)
             espera(")")
             Return empilha(_lv_pointer, "l", v, "s")
-        ElseIf Not e_nome(t) Then
-            erro("expressao esperada")
-        ElseIf matriz.ContainsKey(t) Then
-            Dim o = indice(t)
-            reg_indice -= 1
-            Return carrega(t, o)
-        Else
-            Return carrega(t, t)
         End If
+        If Not e_nome(t) Then erro("expressao esperada")
+        If Not matriz.ContainsKey(t) Then Return carrega(t, t)
+        Dim o = indice(t)
+        reg_indice -= 1
+        Return carrega(t, o)
     End Function
 
     ' deslocamento em bytes do elemento t(i) ou t(i, j), deixado na pilha de expressao
