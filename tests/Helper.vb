@@ -25,9 +25,9 @@ Module Helper
         Return Run("mono", "NEXTBasic30.exe " & opcoes & " " & Path.Combine(Pasta, "p.bas"))
     End Function
 
-    Sub Executa(fonte As String, Optional opcoes As String = "-r800000 -s80FFF0")
-        Dim saida = Compila(fonte, opcoes)
-        Assert.True(Codigo = 0, saida)
+    Function Executa(fonte As String, Optional opcoes As String = "-r800000 -s80FFF0") As String
+        Executa = Compila(fonte, opcoes)
+        Assert.True(Codigo = 0, Executa)
         File.WriteAllText(Path.Combine(Pasta, "stub.s"), STUB.Replace("INICIO", If(opcoes.Contains("-v"), "move.l 0x10004,%a0; jmp (%a0)", "jmp 0x10000")))
         File.Delete(Path.Combine(Pasta, "ram"))
         Run("sh", "-c ""cd " & Pasta & " && m68k-linux-gnu-as -M -m68000 -o p.o p.s && m68k-linux-gnu-as -m68000 -o stub.o stub.s && " &
@@ -37,7 +37,7 @@ Module Helper
         For Each m As Match In Regex.Matches(File.ReadAllText(Path.Combine(Pasta, "p.s")), "^(\w+) equ \$(\w+)", RegexOptions.Multiline)
             simbolos(m.Groups(1).Value) = Convert.ToInt32(m.Groups(2).Value, 16) - &H800000
         Next
-    End Sub
+    End Function
 
     Function Endereco(nome As String) As Long
         Return simbolos(nome) + &H800000

@@ -28,10 +28,10 @@ Public Class CompilerTests
     Sub Auto_declaracao()
         Assert.Contains("Erro na linha 2: variavel nao declarada: y", Compila("y = 5"))
         Assert.Equal(1, Codigo)
-        Executa("y = 5" & vbLf & "y = y - 7", "-r800000 -s80FFF0 -a")
+        Dim s = Executa("y = 5" & vbLf & "y = y - 7", "-r800000 -s80FFF0 -a")
         Assert.Equal(-2, CShort(V("y") - 65536))
-        Assert.Contains("Alerta na linha 2: variavel y declarada automaticamente como integer", Compila("y = 5", "-a"))
-        Assert.Contains("Alertas: 1", Compila("y = 5", "-a"))
+        Assert.Contains("Alerta na linha 2: variavel y declarada automaticamente como integer", s)
+        Assert.Contains("Alertas: 1", s)
     End Sub
 
     <Fact>
