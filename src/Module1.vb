@@ -30,10 +30,6 @@ Module Module1
         Dim reg1 As Regex = New Regex(numPattern0, RegexOptions.IgnorePatternWhitespace)
         Dim reg2 As Regex = New Regex(numPattern1, RegexOptions.IgnorePatternWhitespace)
 
-        ' Relative source paths on the command line are resolved against the executable's folder,
-        ' not the caller's working directory, because File.Exists and GetFullPath below use the
-        ' current directory.
-        Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
         MyParser.Auto_dec_vars = False
         ' These defaults stay in effect unless -r or -s parses successfully. The default stack
         ' address is already even.
@@ -144,6 +140,9 @@ Module Module1
 
         Next
 
+        ' Relative source paths were resolved above against the caller's working directory; only
+        ' now does it move to the executable's folder, where a68k.exe lies.
+        Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
         Console.WriteLine()
         If okcode = True Then
             Dim pstart As Stopwatch = Stopwatch.StartNew()
@@ -186,9 +185,9 @@ Module Module1
 
 
                     rommem = "a68k.exe"
-                    ' Source and output paths are passed as one comma-joined argument, and the
-                    ' .bin goes beside the source.
-                    estatus = cmd_shell(rommem, " /p /i /w /ov+ /oos+ /oop+ /oow+ /ooz+ /ooaq+ /oosq+ /oomq+ /ow+ " & ccc & "," & romname)
+                    ' Source and output paths are passed as one comma-joined argument, each path
+                    ' quoted so that spaces in it don't split it, and the .bin goes beside the source.
+                    estatus = cmd_shell(rommem, " /p /i /w /ov+ /oos+ /oop+ /oow+ /ooz+ /ooaq+ /oosq+ /oomq+ /ow+ """ & ccc & """,""" & romname & """")
                     Console.WriteLine(estatus)
 
                     ' Assembler failure is detected only from this text in its standard output,

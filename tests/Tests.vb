@@ -74,6 +74,15 @@ Public Class CompilerTests
         Assert.Equal(0, Codigo)
         Assert.Contains("Tamanho da ROM : " & New FileInfo(Pasta & "/p.bin").Length & " Bytes", s)
         Assert.True(File.Exists(Pasta & "/p.s"))
+        ' fonte dado relativo a pasta de trabalho, numa pasta com espaco e virgula
+        Dim pasta_nova = Path.Combine(Pasta, "a b,c"), exe = Path.GetFullPath("NEXTBasic30.exe"), antes = Directory.GetCurrentDirectory()
+        Directory.CreateDirectory(pasta_nova)
+        File.WriteAllText(Path.Combine(pasta_nova, "q.bas"), "dim x as long")
+        Directory.SetCurrentDirectory(pasta_nova)
+        s = Run("mono", """" & exe & """ q.bas")
+        Directory.SetCurrentDirectory(antes)
+        Assert.Equal(0, Codigo)
+        Assert.True(File.Exists(Path.Combine(pasta_nova, "q.bin")), s)
     End Sub
 
     <Fact>
