@@ -500,7 +500,7 @@ Module MyParser
                 ElseIf pk() = ":" Then
                     nx()
                     declara(t, lista_labels)
-                    adc_meta(_label, "", t, "", "")
+                    rotulo(t)
                 ElseIf assinatura.ContainsKey(t) Then
                     chamada(t, False)
                 Else
@@ -568,7 +568,6 @@ Module MyParser
             np += 1
         End While
         espera(")")
-        params_passed = np
         If np <> sig.Length Then erro("numero de argumentos errado em " & n)
         adc_meta(_call, "", n, "", "")
         If np > 0 Then adc_meta(_stack_dealoc, "", "#" & 4 * np, "", "")
