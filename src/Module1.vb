@@ -24,11 +24,8 @@ Module Module1
         ' The patterns are anchored only at the start, so "-r12zz" matches and then fails in
         ' Convert.ToUInt32. They are case-sensitive, so "-R1000" is not matched and falls through
         ' to the file check.
-        Dim numPattern0 As String = "^-r[0-9a-fA-F]+"
-        Dim numPattern1 As String = "^-s[0-9a-fA-F]+"
-
-        Dim reg1 As Regex = New Regex(numPattern0, RegexOptions.IgnorePatternWhitespace)
-        Dim reg2 As Regex = New Regex(numPattern1, RegexOptions.IgnorePatternWhitespace)
+        Dim ram_regex As Regex = New Regex("^-r[0-9a-fA-F]+", RegexOptions.IgnorePatternWhitespace)
+        Dim stack_regex As Regex = New Regex("^-s[0-9a-fA-F]+", RegexOptions.IgnorePatternWhitespace)
 
         MyParser.Auto_dec_vars = False
         ' These defaults stay in effect unless -r or -s parses successfully. The default stack
@@ -67,7 +64,7 @@ Module Module1
                     out_put_assembly = True
                 Else
 
-                    If True = reg1.IsMatch(My.Application.CommandLineArgs(count_s)) Then
+                    If True = ram_regex.IsMatch(My.Application.CommandLineArgs(count_s)) Then
 
                         Try
                             ' Substring(2) drops the "-r" prefix, and the rest is read as hex. For
@@ -82,7 +79,7 @@ Module Module1
                     Else
 
 
-                        If True = reg2.IsMatch(My.Application.CommandLineArgs(count_s)) Then
+                        If True = stack_regex.IsMatch(My.Application.CommandLineArgs(count_s)) Then
 
                             Try
                                 MyParser.ponteiro_stack = Convert.ToUInt32(My.Application.CommandLineArgs(count_s).Substring(2), 16)
