@@ -40,7 +40,6 @@ Module Module1
         ' processando argumentos de entrada e gerar uma rom para nouveau 68000
 
         okcode = False
-        ' processando argumentos de entrada e gerar uma rom para nouveau 68000
 
         For count_s As Integer = 0 To My.Application.CommandLineArgs.Count - 1
 
@@ -154,8 +153,7 @@ Module Module1
                 Try
                     Dim foldername As String
                     Dim romname As String
-                    Dim rommem As String
-                    Dim ccc As String
+                    Dim asmname As String
                     Dim estatus As String
 
 
@@ -167,8 +165,8 @@ Module Module1
                         System.IO.Directory.CreateDirectory(foldername)
                     End If
 
-                    ' The assembly is written next to the source under the project name. ccc below
-                    ' rebuilds this same path for the assembler.
+                    ' The assembly is written next to the source under the project name. asmname
+                    ' below rebuilds this same path for the assembler.
                     System.IO.File.WriteAllText(My.Computer.FileSystem.CombinePath(MyParser.pasta_projeto, project_name + ".s"), MyParser.Program)
                     ' agora vou escrever uma saida e asm em tpemplate
                     If True = out_put_assembly Then System.IO.File.WriteAllText(My.Computer.FileSystem.CombinePath(foldername, "basic_main.asm"), MyParser.Program)
@@ -176,15 +174,14 @@ Module Module1
                     If True = out_put_assembly Then System.IO.File.WriteAllText(My.Computer.FileSystem.CombinePath(foldername, "sf.b"), MyParser.basic_source)
                     If True = out_put_assembly Then System.IO.File.WriteAllText(My.Computer.FileSystem.CombinePath(foldername, "src.map"), source_map)
 
-                    ccc = My.Computer.FileSystem.CombinePath(MyParser.pasta_projeto, project_name & ".s")
+                    asmname = My.Computer.FileSystem.CombinePath(MyParser.pasta_projeto, project_name & ".s")
 
                     romname = My.Computer.FileSystem.CombinePath(MyParser.pasta_projeto, project_name & ".bin")
 
 
-                    rommem = "a68k.exe"
                     ' Source and output paths are passed as one comma-joined argument, each path
                     ' quoted so that spaces in it don't split it, and the .bin goes beside the source.
-                    estatus = cmd_shell(rommem, " /p /i /w /ov+ /oos+ /oop+ /oow+ /ooz+ /ooaq+ /oosq+ /oomq+ /ow+ """ & ccc & """,""" & romname & """")
+                    estatus = cmd_shell("a68k.exe", " /p /i /w /ov+ /oos+ /oop+ /oow+ /ooz+ /ooaq+ /oosq+ /oomq+ /ow+ """ & asmname & """,""" & romname & """")
                     Console.WriteLine(estatus)
 
                     ' Assembler failure is detected only from this text in its standard output,
