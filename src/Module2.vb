@@ -314,29 +314,29 @@ Module Module2
     ''' Functions, subs, variables, labels, enums and enum members share one name space. The match
     ''' ignores case using the current culture.
     ''' </summary>
-    Public Function e_identificador_declarado(ByVal str As Object) As Boolean
+    Public Function e_identificador_declarado(ByVal str As String) As Boolean
 
-        If MyParser.lista_func.Contains(CStr(str), StringComparer.CurrentCultureIgnoreCase) Then
+        If MyParser.lista_func.Contains(str, StringComparer.CurrentCultureIgnoreCase) Then
             Return True
         End If
 
-        If MyParser.lista_sub.Contains(CStr(str), StringComparer.CurrentCultureIgnoreCase) Then
+        If MyParser.lista_sub.Contains(str, StringComparer.CurrentCultureIgnoreCase) Then
             Return True
         End If
 
-        If MyParser.lista_var.Contains(CStr(str), StringComparer.CurrentCultureIgnoreCase) Then
+        If MyParser.lista_var.Contains(str, StringComparer.CurrentCultureIgnoreCase) Then
             Return True
         End If
 
-        If MyParser.lista_labels.Contains(CStr(str), StringComparer.CurrentCultureIgnoreCase) Then
+        If MyParser.lista_labels.Contains(str, StringComparer.CurrentCultureIgnoreCase) Then
             Return True
         End If
 
-        If MyParser.lista_enum.Contains(CStr(str), StringComparer.CurrentCultureIgnoreCase) Then
+        If MyParser.lista_enum.Contains(str, StringComparer.CurrentCultureIgnoreCase) Then
             Return True
         End If
 
-        If MyParser.lista_var_enum.Contains(CStr(str), StringComparer.CurrentCultureIgnoreCase) Then
+        If MyParser.lista_var_enum.Contains(str, StringComparer.CurrentCultureIgnoreCase) Then
             Return True
         End If
 
