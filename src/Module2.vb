@@ -205,8 +205,7 @@ Module Module2
             ' collected. The end line is excluded explicitly.
             If in_asm = True Then
 
-                If str_src.ToLower.Contains("__# _asm_block_end") Then
-                Else
+                If Not str_src.ToLower.Contains("__# _asm_block_end") Then
                     asm_all &= lines(i) & vbNewLine
                     ' Collected lines are blanked rather than removed, which keeps the line
                     ' numbering of the code that follows.
